@@ -146,7 +146,7 @@ Public Class PITests
             File.Delete(other)
         End Try
 
-        h.Settings = clsPluginSettings.DeserializeFromXML(h.Settings).SerializeToXML().Replace("PriceList.xlsx", "Missing.xlsx")
+        h.Settings = h.Settings.Replace("PriceList.xlsx", "Missing.xlsx")
         Assert.Equal("No import file!", Assert.Throws(Of myAppException)(Function() h.Import(Nothing)).Message)
     End Sub
 
