@@ -39,9 +39,10 @@ Public Class PI
 
     ''' <summary>
     ''' oDataStream2 is never read. With no stream given, the file named in settings is opened
-    ''' instead.
+    ''' instead, and closed again when the call ends.
     ''' </summary>
     Public Function PreProcessData(oDataStream As StreamReader, oDataStream2 As StreamReader, ByVal SupplierCode As String) As Dictionary(Of String, XElement) Implements IInterCompanyDataExchangePreProcessor.PreProcessData
+        Dim OwnStream As Boolean = oDataStream Is Nothing
         If oDataStream Is Nothing Then
             Dim XLSXFile As FileStream = GetXLSXFileContents()
             ' A missing settings file leaves oDataStream as Nothing, which ends in the "No
@@ -49,29 +50,33 @@ Public Class PI
             If XLSXFile IsNot Nothing Then oDataStream = New StreamReader(XLSXFile)
         End If
 
-        If oDataStream IsNot Nothing Then
-            ' Stream types are compared by upper-cased type name. FTPDataStream is matched by
-            ' name only, so its type is never referenced here.
-            Select Case oDataStream.BaseStream.GetType().Name.ToUpperInvariant()
-                Case GetType(FileStream).Name.ToUpperInvariant() ' This is the Local File Batch Process
-                    Dim fi As New FileInfo(DirectCast(oDataStream.BaseStream, FileStream).Name)
-                    ' A local file is accepted only with the .xlsx extension, compared without
-                    ' regard to case.
-                    If fi.Extension.Equals(".xlsx", StringComparison.InvariantCultureIgnoreCase) Then
+        Try
+            If oDataStream IsNot Nothing Then
+                ' Stream types are compared by upper-cased type name. FTPDataStream is matched by
+                ' name only, so its type is never referenced here.
+                Select Case oDataStream.BaseStream.GetType().Name.ToUpperInvariant()
+                    Case GetType(FileStream).Name.ToUpperInvariant() ' This is the Local File Batch Process
+                        Dim fi As New FileInfo(DirectCast(oDataStream.BaseStream, FileStream).Name)
+                        ' A local file is accepted only with the .xlsx extension, compared without
+                        ' regard to case.
+                        If fi.Extension.Equals(".xlsx", StringComparison.InvariantCultureIgnoreCase) Then
+                            Return PreProcessStockData(oDataStream, SupplierCode)
+                        Else
+                            Throw New NotImplementedException("Files of extension type '{0}' are not implemented!".FormatWith(fi.Extension))
+                        End If
+
+                    Case "FTPDataStream".ToUpperInvariant(), GetType(MemoryStream).Name.ToUpperInvariant()
                         Return PreProcessStockData(oDataStream, SupplierCode)
-                    Else
-                        Throw New NotImplementedException("Files of extension type '{0}' are not implemented!".FormatWith(fi.Extension))
-                    End If
 
-                Case "FTPDataStream".ToUpperInvariant(), GetType(MemoryStream).Name.ToUpperInvariant()
-                    Return PreProcessStockData(oDataStream, SupplierCode)
-
-                Case Else
-                    Throw New NotImplementedException("Data Streams of type '{0}' are not implemented!".FormatWith(oDataStream.BaseStream.GetType().FullName))
-            End Select
-        Else
-            Throw New myAppException("No import file!")
-        End If
+                    Case Else
+                        Throw New NotImplementedException("Data Streams of type '{0}' are not implemented!".FormatWith(oDataStream.BaseStream.GetType().FullName))
+                End Select
+            Else
+                Throw New myAppException("No import file!")
+            End If
+        Finally
+            If OwnStream AndAlso oDataStream IsNot Nothing Then oDataStream.Dispose()
+        End Try
     End Function
 
     Private Function GetXLSXFileContents() As FileStream
