@@ -608,28 +608,28 @@ Public Class PI
         Dim RetVal As String = "??????"
 
         Select Case strCat.ToUpperInvariant
-            Case "P".ToUpperInvariant
+            Case "P"
                 RetVal = "Hardware"
 
-            Case "V".ToUpperInvariant
+            Case "V"
                 RetVal = "Virtual Appliances"
 
-            Case "M".ToUpperInvariant
+            Case "M"
                 RetVal = "Licenses"
 
-            Case "F".ToUpperInvariant
+            Case "F"
                 RetVal = "Panda"
 
-            Case "N".ToUpperInvariant
+            Case "N"
                 RetVal = "NFR"
 
-            Case "A".ToUpperInvariant
+            Case "A"
                 RetVal = "Accessories"
 
-            Case "C".ToUpperInvariant
+            Case "C"
                 RetVal = "Cloud Products"
 
-            Case "S".ToUpperInvariant
+            Case "S"
                 RetVal = "Services and Renewals"
 
             Case Else
