@@ -208,7 +208,7 @@ Public Class PI
                                                 <BUID><%= "{" & Brand.ToString() & "}" %></BUID>
                                             </Row>)
                         Else
-                            Brand = Guid.Parse(BrandRecord...<BUID>.SingleOrDefault.Value.ToString)
+                            Brand = Guid.Parse(BrandRecord...<BUID>.SingleOrDefault.Value)
                         End If
                     End If
 
@@ -236,11 +236,11 @@ Public Class PI
 
                                 ' The GUID that was just generated is read back so the next
                                 ' level can link to it.
-                                WCBacklink = Guid.Parse(WCRow.Descendants("WCUID").SingleOrDefault.Value.ToString)
+                                WCBacklink = Guid.Parse(WCRow.Descendants("WCUID").SingleOrDefault.Value)
 
                                 _WebCategories.Add(WCRow)
                             Else
-                                WCBacklink = Guid.Parse(WCRec...<WCUID>.SingleOrDefault.Value.ToString)
+                                WCBacklink = Guid.Parse(WCRec...<WCUID>.SingleOrDefault.Value)
                             End If
                         End If
 
