@@ -266,13 +266,13 @@ Public Class PI
                     Dim CAS As Decimal = NumRound((AtDisty / SCR), 2)
                     ' Freight is a percentage of CAS, not of EUL. Example: CAS 300 with
                     ' Freight 5 gives FREIGHT 15.
-                    Dim FREIGHT As Decimal = NumRound(((CAS * CDec(Source.Freight)) / 100), 2)
+                    Dim FREIGHT As Decimal = NumRound(((CAS * Source.Freight) / 100), 2)
                     ' LANDED adds freight to EUL, so it is 500 + 15 = 515 in the running
                     ' example.
                     Dim LANDED As Decimal = NumRound((EUL + FREIGHT), 2)
                     ' The fixed amount is added before the percentage is applied. Example:
                     ' (300 + 15 + 10) * (1 + 20 / 100) = 390.
-                    Dim SC As Decimal = NumRound(((CAS + FREIGHT + CDec(Source.StdCostMarkupAmount)) * (1 + (CDec(Source.StdCostMarkupPerc) / 100))), 2)
+                    Dim SC As Decimal = NumRound(((CAS + FREIGHT + Source.StdCostMarkupAmount) * (1 + (Source.StdCostMarkupPerc / 100))), 2)
 
                     Dim _CalcAmt As Decimal = 0.0
 
@@ -296,7 +296,7 @@ Public Class PI
                     ' gives 390 * 1.25 + 5 + 15 = 507.5. Intermediates are rounded to 2 places
                     ' but selling prices to 4. With the NULL source only the amount and
                     ' freight remain.
-                    Dim SP1 As Decimal = NumRound(((_CalcAmt * (1 + (CDec(Source.SellingPrice1MarkupPerc) / 100))) + CDec(Source.SellingPrice1MarkupAmount) + If(Source.SellingPrice1AddFreight, FREIGHT, 0D)), 4)
+                    Dim SP1 As Decimal = NumRound(((_CalcAmt * (1 + (Source.SellingPrice1MarkupPerc / 100))) + Source.SellingPrice1MarkupAmount + If(Source.SellingPrice1AddFreight, FREIGHT, 0D)), 4)
 
                     _CalcAmt = 0.0
 
@@ -315,7 +315,7 @@ Public Class PI
                             Throw New Exception($"Unknow Calculation Source: '{[Enum].GetName(GetType(SellingPriceCalculation.enumSyriRioPrice), Source.SP2CalculatedOn)}'")
                     End Select
 
-                    Dim SP2 As Decimal = NumRound(((_CalcAmt * (1 + (CDec(Source.SellingPrice2MarkupPerc) / 100))) + CDec(Source.SellingPrice2MarkupAmount) + If(Source.SellingPrice2AddFreight, FREIGHT, 0D)), 4)
+                    Dim SP2 As Decimal = NumRound(((_CalcAmt * (1 + (Source.SellingPrice2MarkupPerc / 100))) + Source.SellingPrice2MarkupAmount + If(Source.SellingPrice2AddFreight, FREIGHT, 0D)), 4)
 
                     _CalcAmt = 0.0
 
@@ -334,7 +334,7 @@ Public Class PI
                             Throw New Exception($"Unknow Calculation Source: '{[Enum].GetName(GetType(SellingPriceCalculation.enumSyriRioPrice), Source.SP3CalculatedOn)}'")
                     End Select
 
-                    Dim SP3 As Decimal = NumRound(((_CalcAmt * (1 + (CDec(Source.SellingPrice3MarkupPerc) / 100))) + CDec(Source.SellingPrice3MarkupAmount) + If(Source.SellingPrice3AddFreight, FREIGHT, 0D)), 4)
+                    Dim SP3 As Decimal = NumRound(((_CalcAmt * (1 + (Source.SellingPrice3MarkupPerc / 100))) + Source.SellingPrice3MarkupAmount + If(Source.SellingPrice3AddFreight, FREIGHT, 0D)), 4)
 
                     _CalcAmt = 0.0
 
@@ -353,7 +353,7 @@ Public Class PI
                             Throw New Exception($"Unknow Calculation Source: '{[Enum].GetName(GetType(SellingPriceCalculation.enumSyriRioPrice), Source.SP4CalculatedOn)}'")
                     End Select
 
-                    Dim SP4 As Decimal = NumRound(((_CalcAmt * (1 + (CDec(Source.SellingPrice4MarkupPerc) / 100))) + CDec(Source.SellingPrice4MarkupAmount) + If(Source.SellingPrice4AddFreight, FREIGHT, 0D)), 4)
+                    Dim SP4 As Decimal = NumRound(((_CalcAmt * (1 + (Source.SellingPrice4MarkupPerc / 100))) + Source.SellingPrice4MarkupAmount + If(Source.SellingPrice4AddFreight, FREIGHT, 0D)), 4)
 
                     ' Each selling price is added to this list only when its calculation's
                     ' UpdateOnlyOnInsert flag is set. The other prices stay out of the list.
