@@ -249,9 +249,8 @@ Public Class PI
                     ' A calculation is picked by its Name matching the raw column 2 code, not
                     ' the GetCatDesc description. The calculation with an empty Name is the
                     ' fallback for every unmatched code.
-                    Dim Source As SellingPriceCalculation = Nothing
-                    Source = (From x In PluginSettings.Calculations
-                              Where x.Name.Equals(dr(2).ToString.Trim, StringComparison.InvariantCultureIgnoreCase)).FirstOrDefault
+                    Dim Source As SellingPriceCalculation = (From x In PluginSettings.Calculations
+                                                             Where x.Name.Equals(dr(2).ToString.Trim, StringComparison.InvariantCultureIgnoreCase)).FirstOrDefault
                     If Source Is Nothing Then
                         Source = (From x In PluginSettings.Calculations
                                   Where x.Name.IsNullOrEmpty()).FirstOrDefault
