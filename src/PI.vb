@@ -408,11 +408,11 @@ Public Class PI
                     ' GetCatDesc never returns an empty string, so level 2 always sets
                     ' WCBacklink and every stock row gets a category item.
                     If WCBacklink.HasValue Then
-                        Dim _WE As New XElement("Row",
+                        Dim _WCIRow As New XElement("Row",
                                 <WCIWCUID><%= "{" & WCBacklink.ToString() & "}" %></WCIWCUID>,
                                 <WCIItemType>S</WCIItemType>,
                                 <WCIItemCode><%= dr(0).ToString.Trim.ToUpperInvariant() %></WCIItemCode>)
-                        _WebCategoryItems.Add(_WE)
+                        _WebCategoryItems.Add(_WCIRow)
                     End If
 
                 End If
